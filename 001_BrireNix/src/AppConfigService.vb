@@ -1,0 +1,5 @@
+Imports System.Text.Json
+Imports System.Security.Cryptography
+
+Public Class AppConfigService
+End Class

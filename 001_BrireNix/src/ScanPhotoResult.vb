@@ -1,0 +1,4 @@
+Public Class ScanPhotoResult
+    Public Property ImageBytes As Byte()
+    Public Property PdfBytes As Byte()
+End Class

@@ -1,0 +1,12 @@
+namespace nativeapi.model
+{
+    /// <summary>
+    /// Has no members.
+    /// </summary>
+    class FilenameEnumerable
+    {
+        public FilenameEnumerable()
+        {
+        }
+    }
+}

@@ -1,0 +1,10 @@
+namespace nativeapi.model
+{
+    /// <summary>
+    /// Not read by the code shown.
+    /// </summary>
+    public class WindowHandle
+    {
+        public byte[] bytes { get; set; }
+    }
+}

@@ -1,0 +1,19 @@
+namespace nativeapi.util
+{
+    public class StringUtil
+    {
+        /// <summary>
+        /// Whitespace-only counts as empty.
+        /// </summary>
+        public static bool isEmtpty(string text)
+        {
+            return text == null || text.Trim().Length == 0;
+        }
+
+        public static bool hasText(string text)
+        {
+            return !isEmtpty(text);
+        }
+
+    }
+}
