@@ -2,7 +2,7 @@ using OfficeCommand.Exceptions;
 using System;
 using System.Globalization;
 using System.Runtime.InteropServices;
-using LogFiles;
+using static OfficeCommand.LogFiles;
 
 namespace OfficeCommand.Commands
 {
