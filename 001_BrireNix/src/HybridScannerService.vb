@@ -46,4 +46,42 @@ Public Class HybridScannerService
             Throw
         End Try
     End Function
+
+    Public Function GetScannerDevices() As IList(Of ScannerDeviceInfo) Implements IScannerService.GetScannerDevices
+        Return TwainThenWia("Listing scanners", Function() _twain.GetScannerDevices(), Function() _wia.GetScannerDevices())
+    End Function
+
+    Public Function ScanPhoto(scannerName As String, settings As ScanSettingsDto) As ScanPhotoResult Implements IScannerService.ScanPhoto
+        Return TwainThenWia($"Photo scan on '{scannerName}'",
+                            Function() _twain.ScanPhoto(scannerName, settings),
+                            Function() _wia.ScanPhoto(scannerName, settings))
+    End Function
+
+    Public Function ScanDocument(documentType As String, Optional twoSides As Boolean = False) As ScanResultInfo Implements IScannerService.ScanDocument
+        Return TwainThenWia("Document scan",
+                            Function() _twain.ScanDocument(documentType, twoSides),
+                            Function() _wia.ScanDocument(documentType, twoSides))
+    End Function
+
+    ''' <summary>
+    ''' TWAIN first; when it throws, WIA, whose failure is thrown on, as ScanToPdf does.
+    ''' </summary>
+    Private Function TwainThenWia(Of T)(what As String, twainCall As Func(Of T), wiaCall As Func(Of T)) As T
+        Try
+            Dim result = twainCall()
+            RaiseEvent Log($"{what} via TWAIN succeeded.")
+            Return result
+        Catch ex As Exception
+            RaiseEvent Log($"{what} via TWAIN failed: {ex.Message}. Will try WIA fallback.")
+        End Try
+
+        Try
+            Dim result = wiaCall()
+            RaiseEvent Log($"{what} via WIA succeeded.")
+            Return result
+        Catch ex As Exception
+            RaiseEvent Log($"{what} via WIA failed: {ex.Message}.")
+            Throw
+        End Try
+    End Function
 End Class

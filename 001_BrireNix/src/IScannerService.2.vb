@@ -9,7 +9,7 @@ Public Enum ScanMode
     Interactive = 1
 End Enum
 
-Public Interface IScannerService
+Partial Public Interface IScannerService
     ''' <summary>
     ''' Legacy method: scans via WIA if possible and returns a PDF.
     ''' </summary>

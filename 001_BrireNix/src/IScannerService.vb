@@ -1,4 +1,4 @@
-Public Interface IScannerService
+Partial Public Interface IScannerService
     Function GetScannerDevices() As IList(Of ScannerDeviceInfo)
 
     Function ScanPhoto(scannerName As String, settings As ScanSettingsDto) As ScanPhotoResult

@@ -57,6 +57,7 @@ Partial Public Class MainForm
         Try
             _wiaService = New WiaScannerService()
             _scannerService = New HybridScannerService(Me, _wiaService)
+            AddHandler _scannerService.Log, AddressOf LogMessage
 
             memoLog.Text &= "✔ TwainScannerService initialized." & Environment.NewLine
         Catch ex As Exception
@@ -245,7 +246,7 @@ Partial Public Class MainForm
             Return
         End If
 
-        Dim scanMode As ScanMode = If(chkInteractiveMode.Checked, ScanMode.Interactive, ScanMode.Silent)
+        Dim scanMode As ScanMode = If(chkInteractiveMode.Checked, ScanMode.Interactive, ScanMode.Batch)
 
         Me.lblStatus.Text = "Status: Scanning..."
         memoLog.Text &= "Starting scan for pending request..." & Environment.NewLine
@@ -369,6 +370,20 @@ Partial Public Class MainForm
 
         Catch ex As Exception
             LogMessage($"TWAIN test FAILED for '{scannerName}': {ex.Message}")
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' True when WIA has any device at all, whatever its name.
+    ''' </summary>
+    Private Function TestAnyWiaDevice() As Boolean
+        Try
+            Dim count = _wiaService.GetScannerDevices().Count
+            LogMessage($"WIA test: {count} device(s) found.")
+            Return count > 0
+        Catch ex As Exception
+            LogMessage("WIA test FAILED: " & ex.Message)
             Return False
         End Try
     End Function

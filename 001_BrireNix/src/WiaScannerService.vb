@@ -290,4 +290,77 @@ Partial Public Class WiaScannerService
         Return False
     End Function
 
+    ''' <summary>
+    ''' Connects the WIA device whose name matches, ignoring case; Nothing when none does.
+    ''' </summary>
+    Protected Function GetWiaDevice(scannerName As String) As WIA.Device
+        For Each info As WIA.DeviceInfo In New WIA.DeviceManager().DeviceInfos
+            If String.Equals(CStr(info.Properties("Name").Value), scannerName, StringComparison.OrdinalIgnoreCase) Then
+                Return info.Connect()
+            End If
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' Selects the feeder (WIA_DPS_DOCUMENT_HANDLING_SELECT, 3088: bit 0 feeder, bit 2 duplex).
+    ''' </summary>
+    Protected Sub ConfigureFeeder(device As WIA.Device, Optional duplex As Boolean = False)
+        device.Properties(3088).Value = If(duplex, 5, 1)
+    End Sub
+
+    ''' <summary>
+    ''' Sets the scanning item's resolution (6147, 6148) and colour intent (6146: 1 colour,
+    ''' 2 gray, 4 black and white) from the request's settings; what is not given is left as is.
+    ''' </summary>
+    Private Sub ApplyWiaSettings(device As WIA.Device, settings As ScanSettingsDto)
+        Dim item As WIA.Item = device.Items(1)
+        If settings.resolution.HasValue Then
+            item.Properties(6147).Value = settings.resolution.Value
+            item.Properties(6148).Value = settings.resolution.Value
+        End If
+        Select Case If(settings.colorMode, String.Empty).ToLowerInvariant()
+            Case "color"
+                item.Properties(6146).Value = 1
+            Case "gray"
+                item.Properties(6146).Value = 2
+            Case "bw"
+                item.Properties(6146).Value = 4
+        End Select
+    End Sub
+
+    Public Function GetScannerDevices() As IList(Of ScannerDeviceInfo)
+        Dim devices As New List(Of ScannerDeviceInfo)()
+        For Each info As WIA.DeviceInfo In New WIA.DeviceManager().DeviceInfos
+            devices.Add(New ScannerDeviceInfo With {.Name = CStr(info.Properties("Name").Value)})
+        Next
+        Return devices
+    End Function
+
+    ''' <summary>
+    ''' Scans the first WIA device's feeder (one side or both) without a dialog; its pages stay
+    ''' as image files for the caller.
+    ''' </summary>
+    Public Function ScanDocument(documentType As String, Optional twoSides As Boolean = False) As ScanResultInfo
+        Dim devices = GetScannerDevices()
+        If devices.Count = 0 Then
+            Throw New Exception("WIA scanner not found.")
+        End If
+
+        Dim device = GetWiaDevice(devices(0).Name)
+        Dim dialog As New WIA.CommonDialog()
+        Dim pages As New List(Of String)()
+        ConfigureFeeder(device, twoSides)
+        If DeviceSupportsFeeder(device) Then
+            AcquireFromFeeder(device, dialog, pages)
+        End If
+        If pages.Count = 0 Then
+            AcquireSinglePageHeadless(device, dialog, pages)
+        End If
+        If pages.Count = 0 Then
+            Throw New Exception("WIA scanning did not return any images.")
+        End If
+        Return New ScanResultInfo With {.DocumentType = documentType, .PagePaths = pages}
+    End Function
+
 End Class

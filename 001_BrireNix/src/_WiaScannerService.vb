@@ -4,6 +4,7 @@ Imports System.IO
 Imports System.Runtime.InteropServices
 
 Partial Public Class _WiaScannerService
+    Inherits WiaScannerService
 
     ''' <summary>
     ''' Tries the feeder first and falls back to one page through the dialog only if the feeder

@@ -312,8 +312,25 @@ namespace TwainScanning
             var codec = ImageCodecInfo.GetImageEncoders().First(c => c.MimeType == mimeType);
             for (int i = 0; i < Pages.Count; i++)
             {
-                Pages[i].Save(paths[i], codec, parameters);
+                var stream = new MemoryStream();
+                Pages[i].Save(stream, codec, parameters);
+                File.WriteAllBytes(paths[i], WithResolution(stream.ToArray(), Pages[i]));
             }
+        }
+
+        /// <summary>
+        /// A scanner's JPEG carries its resolution; Mono's encoder leaves the JFIF density unset,
+        /// so it is written here (units 1: dots per inch).
+        /// </summary>
+        internal static byte[] WithResolution(byte[] image, Bitmap page)
+        {
+            if (image.Length > 17 && image[6] == 'J' && image[7] == 'F' && image[8] == 'I' && image[9] == 'F')
+            {
+                image[13] = 1;
+                image[14] = image[16] = (byte)((int)page.HorizontalResolution >> 8);
+                image[15] = image[17] = (byte)(int)page.HorizontalResolution;
+            }
+            return image;
         }
 
         public virtual void Dispose()
@@ -360,7 +377,7 @@ namespace TwainScanning.Collectors
                 {
                     var stream = new MemoryStream();
                     page.Save(stream, jpeg, parameters);
-                    var image = XImage.FromStream(stream);
+                    var image = XImage.FromStream(new MemoryStream(WithResolution(stream.ToArray(), page)));
                     var pdfPage = document.AddPage();
                     pdfPage.Width = XUnit.FromPoint(image.PointWidth);
                     pdfPage.Height = XUnit.FromPoint(image.PointHeight);
