@@ -1,7 +1,6 @@
 Imports System.Net.Http
 
 Partial Public Class MainForm
-    Inherits System.Windows.Forms.Form
 
     ' שרת HTTP מקומי
 
@@ -15,18 +14,18 @@ Partial Public Class MainForm
 
     '  לכתוב ללוג הבוקס (Sub, לא Function)
     Private Sub LogInfo(message As String)
-        If _logBox Is Nothing OrElse _logBox.IsDisposed Then Return
+        If memoLog Is Nothing OrElse memoLog.IsDisposed Then Return
 
         Dim line As String = $"[{DateTime.Now:yyyy-MM-dd HH:mm:ss}] {message}"
 
-        If _logBox.InvokeRequired Then
-            _logBox.BeginInvoke(Sub()
-                                    _logBox.AppendText(line & Environment.NewLine)
-                                    _logBox.ScrollToCaret()
+        If memoLog.InvokeRequired Then
+            memoLog.BeginInvoke(Sub()
+                                    memoLog.AppendText(line & Environment.NewLine)
+                                    memoLog.ScrollToCaret()
                                 End Sub)
         Else
-            _logBox.AppendText(line & Environment.NewLine)
-            _logBox.ScrollToCaret()
+            memoLog.AppendText(line & Environment.NewLine)
+            memoLog.ScrollToCaret()
         End If
     End Sub
 
@@ -54,7 +53,7 @@ Partial Public Class MainForm
     ' ===========================
     ' Form load / teardown
     ' ===========================
-    Private Sub MainForm_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub MainForm_LoadPieces(sender As Object, e As EventArgs)
 
         ' טעינת לוגו בדיוק כמו ב-User Login Info
         Try
@@ -87,16 +86,10 @@ Partial Public Class MainForm
             Return
         End If
 
-        If _logBox Is Nothing Then
-            LogInfo("Error: _logBox was not initialized in InitializeComponent")
+        If memoLog Is Nothing Then
+            LogInfo("Error: memoLog was not initialized in InitializeComponent")
             Return
         End If
-
-        ' אתחול שרת ה־HTTP המקומי
-        _httpServer = New LocalHttpServer(Me, _scannerService, _uploadService)
-        AddHandler _httpServer.Log, AddressOf OnHttpLog
-        _httpServer.Start()
-        LogInfo("Local HTTP server started on 127.0.0.1:7888")
 
     End Sub
 
@@ -127,18 +120,18 @@ Partial Public Class MainForm
     End Sub
 
     Private Sub OnHttpLog(message As String)
-        If _logBox Is Nothing OrElse _logBox.IsDisposed Then Return
+        If memoLog Is Nothing OrElse memoLog.IsDisposed Then Return
 
         Dim line As String = $"[{DateTime.Now:yyyy-MM-dd HH:mm:ss}] {message}"
 
-        If _logBox.InvokeRequired Then
-            _logBox.BeginInvoke(Sub()
-                                    _logBox.AppendText(line & Environment.NewLine)
-                                    _logBox.ScrollToCaret()
+        If memoLog.InvokeRequired Then
+            memoLog.BeginInvoke(Sub()
+                                    memoLog.AppendText(line & Environment.NewLine)
+                                    memoLog.ScrollToCaret()
                                 End Sub)
         Else
-            _logBox.AppendText(line & Environment.NewLine)
-            _logBox.ScrollToCaret()
+            memoLog.AppendText(line & Environment.NewLine)
+            memoLog.ScrollToCaret()
         End If
     End Sub
 

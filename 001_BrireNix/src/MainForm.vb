@@ -25,6 +25,7 @@ Partial Public Class MainForm
     '--------------------- constructor
     Public Sub New()
         InitializeComponent()
+        InitializePageEditor()
     End Sub
 
     ''' <summary>
@@ -57,7 +58,6 @@ Partial Public Class MainForm
         Try
             _wiaService = New WiaScannerService()
             _scannerService = New HybridScannerService(Me, _wiaService)
-            AddHandler _scannerService.Log, AddressOf LogMessage
 
             memoLog.Text &= "✔ TwainScannerService initialized." & Environment.NewLine
         Catch ex As Exception
@@ -99,6 +99,9 @@ Partial Public Class MainForm
         If started Then
             lblStatus.Text = "Status: VelveRia Scanner Agent started. HTTP bridge listening on http://127.0.0.1:7888/"
         End If
+
+        ' The load-time lines of the other parts: logo, logging and the signed-in user.
+        MainForm_LoadPieces(sender, e)
     End Sub
 
     ''' <summary>

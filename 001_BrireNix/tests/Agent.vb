@@ -18,6 +18,7 @@ Friend Module Agent
                 Using sheet As New Bitmap(40, 60)
                     Using g = Graphics.FromImage(sheet)
                         g.Clear(Color.FromArgb(200, 30 + i, 40))
+                        g.FillRectangle(Brushes.Black, 0, 0, 12, 12)
                     End Using
                     sheet.Save(Path.Combine(folder, $"sheet{i:000}.png"), ImageFormat.Png)
                 End Using
@@ -47,6 +48,22 @@ Friend Module Agent
         form.Close()
         form.Dispose()
     End Sub
+
+    ''' <summary>
+    ''' Answers every message box that the agent shows with the given button, and collects their
+    ''' texts, while the returned timer runs.
+    ''' </summary>
+    Friend Function AnswerMessageBoxes(answer As DialogResult, texts As List(Of String)) As Timer
+        Dim answering As New Timer() With {.Interval = 30}
+        AddHandler answering.Tick, Sub()
+                                       For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
+                                           texts.Add(CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box)))
+                                           box.DialogResult = answer
+                                       Next
+                                   End Sub
+        answering.Start()
+        Return answering
+    End Function
 
     Friend Function Post(path As String, json As String) As Task(Of HttpResponseMessage)
         Return Http.PostAsync("http://127.0.0.1:7888" & path, New StringContent(json))
