@@ -31,27 +31,36 @@ Partial Public Class MainForm
     Private _singleSidePopup, _doubleSidePopup, _singleSheet, _multiMulti, _idBookletBtn, _photoCenterBtn,
             _PhoneLineRockets, _SmartLineRockets, _SmartTechLineRockets, _HalalDeaL, _UploadFiles As SimpleButton
 
+    ''' <summary>
+    ''' Adds the page editor below the designer's controls, in a panel of its own docked at the
+    ''' bottom of a form made that much taller.
+    ''' </summary>
     Private Sub InitializePageEditor()
-        _userInfoLabel = New LabelControl() With {.Location = New Point(300, 12), .AutoSize = True}
-        _scanButton = PageButton("Scan Pages", 11, 360, AddressOf _scanButton_Click)
-        _btnPriorityMode = PageButton(" Priority OFF ", 137, 360, AddressOf _btnPriorityMode_Click)
-        _btnDuplicatePage = PageButton("Duplicate", 11, 396, AddressOf _btnDuplicatePage_Click)
-        _btnDeletePage = PageButton("Delete", 104, 396, AddressOf _btnDeletePage_Click)
-        _btnRotateClockwise = PageButton("Rotate ⟳", 197, 396, AddressOf _btnRotateClockwise_Click)
-        _btnRotateCounterClockwise = PageButton("Rotate ⟲", 290, 396, AddressOf _btnRotateCounterClockwise_Click)
-        _btnMovePageUp = PageButton("Move Up", 383, 396, AddressOf _btnMovePageUp_Click)
-        _btnMovePageDown = PageButton("Move Down", 476, 396, AddressOf _btnMovePageDown_Click)
-        _thumbPanel = New FlowLayoutPanel() With {.Location = New Point(11, 432), .Size = New Size(559, 150), .AutoScroll = True, .BorderStyle = BorderStyle.FixedSingle}
+        Dim editor As New FlowLayoutPanel() With {.Dock = DockStyle.Bottom, .Height = 240, .Padding = New Padding(8, 4, 8, 4)}
+        _scanButton = PageButton(editor, "Scan Pages", AddressOf _scanButton_Click)
+        _btnPriorityMode = PageButton(editor, " Priority OFF ", AddressOf _btnPriorityMode_Click)
+        _userInfoLabel = New LabelControl() With {.AutoSize = True, .Margin = New Padding(8, 10, 3, 3)}
+        editor.Controls.Add(_userInfoLabel)
+        editor.SetFlowBreak(_userInfoLabel, True)
+        _btnDuplicatePage = PageButton(editor, "Duplicate", AddressOf _btnDuplicatePage_Click)
+        _btnDeletePage = PageButton(editor, "Delete", AddressOf _btnDeletePage_Click)
+        _btnRotateClockwise = PageButton(editor, "Rotate ⟳", AddressOf _btnRotateClockwise_Click)
+        _btnRotateCounterClockwise = PageButton(editor, "Rotate ⟲", AddressOf _btnRotateCounterClockwise_Click)
+        _btnMovePageUp = PageButton(editor, "Move Up", AddressOf _btnMovePageUp_Click)
+        _btnMovePageDown = PageButton(editor, "Move Down", AddressOf _btnMovePageDown_Click)
+        editor.SetFlowBreak(_btnMovePageDown, True)
+        _thumbPanel = New FlowLayoutPanel() With {.Size = New Size(ClientSize.Width - 24, 150), .AutoScroll = True, .BorderStyle = BorderStyle.FixedSingle}
         _settingsPanel = New Panel() With {.Visible = False}
         _popupOverlay = New Panel() With {.Visible = False}
-        Controls.AddRange({_userInfoLabel, _thumbPanel, _settingsPanel, _popupOverlay})
-        ClientSize = New Size(583, 592)
+        editor.Controls.AddRange({_thumbPanel, _settingsPanel, _popupOverlay})
+        Controls.Add(editor)
+        ClientSize = New Size(ClientSize.Width, ClientSize.Height + editor.Height)
     End Sub
 
-    Private Function PageButton(text As String, x As Integer, y As Integer, onClick As EventHandler) As SimpleButton
-        Dim button As New SimpleButton() With {.Text = text, .Location = New Point(x, y), .Size = New Size(88, 28)}
+    Private Function PageButton(editor As FlowLayoutPanel, text As String, onClick As EventHandler) As SimpleButton
+        Dim button As New SimpleButton() With {.Text = text, .AutoSize = True}
         AddHandler button.Click, onClick
-        Controls.Add(button)
+        editor.Controls.Add(button)
         Return button
     End Function
 
