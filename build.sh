@@ -6,7 +6,7 @@ cd "$(dirname "$0")"
 
 if ! command -v mono >/dev/null || ! command -v xvfb-run >/dev/null || [ ! -e /usr/lib/libgdiplus.so ]; then
   apt-get update
-  DEBIAN_FRONTEND=noninteractive apt-get install -y mono-complete libgdiplus xvfb
+  DEBIAN_FRONTEND=noninteractive apt-get install -y mono-complete libgdiplus xvfb xauth
 fi
 
 dotnet build Scanning.slnx -c Release
