@@ -34,17 +34,7 @@ Partial Public Class WiaScannerService
 
             Select Case mode
                 Case ScanMode.Batch
-                    If DeviceSupportsFeeder(device) Then
-                        AcquireFromFeeder(device, dialog, tempImages)
-                    End If
-
-                    If tempImages.Count = 0 Then
-                        AcquireSinglePageHeadless(device, dialog, tempImages)
-                    End If
-
-                    If tempImages.Count = 0 Then
-                        Throw New Exception("WIA scanning did not return any images.")
-                    End If
+                    AcquireWithoutDialog(device, dialog, tempImages)
 
                 ' Every value other than Batch takes the dialog path, including values outside the
                 ' enum.
@@ -342,25 +332,33 @@ Partial Public Class WiaScannerService
     ''' as image files for the caller.
     ''' </summary>
     Public Function ScanDocument(documentType As String, Optional twoSides As Boolean = False) As ScanResultInfo
-        Dim devices = GetScannerDevices()
-        If devices.Count = 0 Then
+        Dim first = New WIA.DeviceManager().DeviceInfos.Cast(Of WIA.DeviceInfo)().FirstOrDefault()
+        If first Is Nothing Then
             Throw New Exception("WIA scanner not found.")
         End If
 
-        Dim device = GetWiaDevice(devices(0).Name)
-        Dim dialog As New WIA.CommonDialog()
+        Dim device = first.Connect()
         Dim pages As New List(Of String)()
         ConfigureFeeder(device, twoSides)
-        If DeviceSupportsFeeder(device) Then
-            AcquireFromFeeder(device, dialog, pages)
-        End If
-        If pages.Count = 0 Then
-            AcquireSinglePageHeadless(device, dialog, pages)
-        End If
-        If pages.Count = 0 Then
-            Throw New Exception("WIA scanning did not return any images.")
-        End If
+        AcquireWithoutDialog(device, New WIA.CommonDialog(), pages)
         Return New ScanResultInfo With {.DocumentType = documentType, .PagePaths = pages}
     End Function
+
+    ''' <summary>
+    ''' Feeder first, then one direct transfer from the first item; throws when neither gives a page.
+    ''' </summary>
+    Private Sub AcquireWithoutDialog(device As WIA.Device, dialog As WIA.CommonDialog, tempImages As List(Of String))
+        If DeviceSupportsFeeder(device) Then
+            AcquireFromFeeder(device, dialog, tempImages)
+        End If
+
+        If tempImages.Count = 0 Then
+            AcquireSinglePageHeadless(device, dialog, tempImages)
+        End If
+
+        If tempImages.Count = 0 Then
+            Throw New Exception("WIA scanning did not return any images.")
+        End If
+    End Sub
 
 End Class

@@ -50,19 +50,26 @@ Friend Module Agent
     End Sub
 
     ''' <summary>
+    ''' Hands every open form to the handler, every 30 ms while the returned timer runs, so that a
+    ''' test can answer the dialogs that the agent shows.
+    ''' </summary>
+    Friend Function OnOpenForms(handle As Action(Of Form)) As Timer
+        Dim watching As New Timer() With {.Interval = 30}
+        AddHandler watching.Tick, Sub() Application.OpenForms.Cast(Of Form)().ToList().ForEach(handle)
+        watching.Start()
+        Return watching
+    End Function
+
+    ''' <summary>
     ''' Answers every message box that the agent shows with the given button, and collects their
     ''' texts, while the returned timer runs.
     ''' </summary>
     Friend Function AnswerMessageBoxes(answer As DialogResult, texts As List(Of String)) As Timer
-        Dim answering As New Timer() With {.Interval = 30}
-        AddHandler answering.Tick, Sub()
-                                       For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
-                                           texts.Add(CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box)))
-                                           box.DialogResult = answer
-                                       Next
-                                   End Sub
-        answering.Start()
-        Return answering
+        Return OnOpenForms(Sub(box)
+                               If box.GetType().Name <> "MessageBoxForm" Then Return
+                               texts.Add(CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box)))
+                               box.DialogResult = answer
+                           End Sub)
     End Function
 
     Friend Function Post(path As String, json As String) As Task(Of HttpResponseMessage)

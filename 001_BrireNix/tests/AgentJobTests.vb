@@ -11,18 +11,13 @@ Public Class AgentJobTests
     <Fact>
     Public Sub SecondStartSaysAlreadyRunning()
         Dim shown As String = Nothing
-        Dim closer As New Timer() With {.Interval = 50}
-        AddHandler closer.Tick, Sub()
-                                    Dim box = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Text = "Already Running")
-                                    If box IsNot Nothing Then
-                                        shown = box.Text
-                                        box.Close()
-                                    End If
-                                End Sub
-        Using New Threading.Mutex(True, "BrireNix_Mutex")
-            closer.Start()
+        Using running As New Threading.Mutex(True, "BrireNix_Mutex"),
+              answering = OnOpenForms(Sub(box)
+                                          If box.Text <> "Already Running" Then Return
+                                          shown = box.Text
+                                          box.Close()
+                                      End Sub)
             Program.Main()
-            closer.Stop()
         End Using
         Assert.Equal("Already Running", shown)
     End Sub
@@ -45,17 +40,13 @@ Public Class AgentJobTests
         Assert.False(form.IsDisposed)
 
         Dim settingsShown = False
-        Dim closer As New Timer() With {.Interval = 50}
-        AddHandler closer.Tick, Sub()
-                                    Dim dlg = Application.OpenForms.OfType(Of SettingsForm)().FirstOrDefault()
-                                    If dlg IsNot Nothing Then
-                                        settingsShown = True
-                                        dlg.btnCancel.PerformClick()
-                                    End If
-                                End Sub
-        closer.Start()
-        menu(1).PerformClick()
-        closer.Stop()
+        Using OnOpenForms(Sub(dlg)
+                              If Not TypeOf dlg Is SettingsForm Then Return
+                              settingsShown = True
+                              CType(dlg, SettingsForm).btnCancel.PerformClick()
+                          End Sub)
+            menu(1).PerformClick()
+        End Using
         Assert.True(settingsShown)
 
         menu(3).PerformClick()
