@@ -78,7 +78,18 @@ Public Class LocalHttpServer
             Dim request = context.Request
             Dim response = context.Response
 
-            response.AddHeader("Access-Control-Allow-Origin", "*")
+            ' Only the web app's own pages may call the bridge; requests without an Origin come
+            ' from local programs, not from a browser page.
+            Dim origin = request.Headers("Origin")
+            If origin IsNot Nothing Then
+                If Not My.Settings.AllowedOrigins.Split(","c).Any(Function(allowed) allowed.Trim().Equals(origin, StringComparison.OrdinalIgnoreCase)) Then
+                    response.StatusCode = 403
+                    response.Close()
+                    Return
+                End If
+                response.AddHeader("Access-Control-Allow-Origin", origin)
+                response.AddHeader("Vary", "Origin")
+            End If
             response.AddHeader("Access-Control-Allow-Methods", "*")
             response.AddHeader("Access-Control-Allow-Headers", "*")
             response.AddHeader("Access-Control-Allow-Private-Network", "true")
@@ -171,8 +182,9 @@ Public Class LocalHttpServer
             If job IsNot Nothing AndAlso job.CompletedEvent IsNot Nothing Then
                 job.CompletedEvent.Dispose()
             End If
+            ' A later request may hold the slot by now; only this request's own job is cleared.
             SyncLock _jobLock
-                _currentJob = Nothing
+                If _currentJob Is job Then _currentJob = Nothing
             End SyncLock
         End Try
 

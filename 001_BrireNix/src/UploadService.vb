@@ -37,9 +37,9 @@ Public Class UploadService
             ' fields on ScanRequestDto.
             If String.IsNullOrEmpty(request.metadataJson) Then
                 Using content As New MultipartFormDataContent()
-                    content.Add(New StringContent(request.documentType), "documentType")
-                    content.Add(New StringContent(request.description), "description")
-                    content.Add(New StringContent(request.sn), "sn")
+                    content.Add(New StringContent(If(request.documentType, String.Empty)), "documentType")
+                    content.Add(New StringContent(If(request.description, String.Empty)), "description")
+                    content.Add(New StringContent(If(request.sn, String.Empty)), "sn")
                     content.Add(New StringContent(request.studentId.ToString()), "studentId")
                     content.Add(New StringContent(request.mergeFiles.ToString().ToLowerInvariant()), "mergeFiles")
 

@@ -94,7 +94,7 @@ Public Class AgentJobTests
     End Sub
 
     <Fact>
-    Public Sub BridgeAnswersPingOptionsAndNotFound()
+    Public Sub BridgeAnswersPingOptionsAndNotFoundAndRefusesOtherSites()
         Scanners("Alpha=1")
         Dim form = OpenAgent()
         Try
@@ -102,11 +102,21 @@ Public Class AgentJobTests
             Pump(Function() ping.IsCompleted)
             Assert.Equal("{""status"":""ok""}", Body(ping))
 
-            Dim options = Http.SendAsync(New HttpRequestMessage(HttpMethod.Options, "http://127.0.0.1:7888/scan"))
+            Dim preflight As New HttpRequestMessage(HttpMethod.Options, "http://127.0.0.1:7888/scan")
+            preflight.Headers.Add("Origin", "https://app.scanportal.example")
+            Dim options = Http.SendAsync(preflight)
             Pump(Function() options.IsCompleted)
             Assert.Equal(HttpStatusCode.NoContent, options.Result.StatusCode)
-            Assert.Equal("*", options.Result.Headers.GetValues("Access-Control-Allow-Origin").Single())
+            Assert.Equal("https://app.scanportal.example", options.Result.Headers.GetValues("Access-Control-Allow-Origin").Single())
             Assert.Equal("true", options.Result.Headers.GetValues("Access-Control-Allow-Private-Network").Single())
+
+            Dim foreign As New HttpRequestMessage(HttpMethod.Post, "http://127.0.0.1:7888/scan") With {.Content = New StringContent(ScanJson)}
+            foreign.Headers.Add("Origin", "https://other.example")
+            Dim refused = Http.SendAsync(foreign)
+            Pump(Function() refused.IsCompleted)
+            Assert.Equal(HttpStatusCode.Forbidden, refused.Result.StatusCode)
+            Assert.False(refused.Result.Headers.Contains("Access-Control-Allow-Origin"))
+            Assert.DoesNotContain("Scan request received", form.memoLog.Text)
 
             Dim missing = Http.GetAsync("http://127.0.0.1:7888/other")
             Pump(Function() missing.IsCompleted)
@@ -129,6 +139,11 @@ Public Class AgentJobTests
             Pump(Function() form.memoLog.Text.Contains("Pending scan set for student 7, sn=SN-1, docType=passport."))
             Assert.True(form.Visible)
 
+            ' An unreadable request meanwhile gets its error and leaves the pending request waiting.
+            Dim unreadable = Post("/scan", "")
+            Pump(Function() unreadable.IsCompleted)
+            Assert.Equal(HttpStatusCode.InternalServerError, unreadable.Result.StatusCode)
+
             form.btnConnectAndScan.PerformClick()
             Pump(Function() reply.IsCompleted)
             Assert.Equal(HttpStatusCode.OK, reply.Result.StatusCode)
@@ -144,6 +159,14 @@ Public Class AgentJobTests
             Assert.Equal("false", File.ReadAllText(Path.Combine(upload, "mergeFiles.txt")))
             Assert.Equal(3, PdfPages(File.ReadAllBytes(Directory.GetFiles(upload, "scan_*.pdf").Single())))
             Assert.False(form.Visible)
+
+            ' Without the optional sn and description the fields go up empty.
+            Dim plain = Post("/scan", "{""studentId"":8,""documentType"":""passport"",""apiBaseUrl"":""http://127.0.0.1:5081/"",""uploadEndpoint"":""/api/upload""}")
+            Pump(Function() form.memoLog.Text.Contains("Pending scan set for student 8"))
+            form.btnConnectAndScan.PerformClick()
+            Pump(Function() plain.IsCompleted)
+            Assert.Equal(HttpStatusCode.OK, plain.Result.StatusCode)
+            Assert.Equal("", File.ReadAllText(Path.Combine(Directory.GetDirectories(uploads).Single(Function(d) d <> upload), "description.txt")))
         Finally
             CloseAgent(form)
             api.Stop()

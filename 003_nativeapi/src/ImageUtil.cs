@@ -145,12 +145,14 @@ namespace nativeapi
                 foreach (string path in request.pathList)
                 {
                     PdfPage pdfPage = new PdfPage();
-                    var xImage = XImage.FromFile(path);
-                    pdfPage = pdfDocument.Pages.Add(pdfPage);
-                    pdfPage.Width = XUnit.FromPoint(xImage.PointWidth);
-                    pdfPage.Height = XUnit.FromPoint(xImage.PointHeight);
-                    XGraphics gfx = XGraphics.FromPdfPage(pdfPage);
-                    gfx.DrawImage(xImage, 0, 0);
+                    using (var xImage = XImage.FromFile(path))
+                    {
+                        pdfPage = pdfDocument.Pages.Add(pdfPage);
+                        pdfPage.Width = XUnit.FromPoint(xImage.PointWidth);
+                        pdfPage.Height = XUnit.FromPoint(xImage.PointHeight);
+                        using (XGraphics gfx = XGraphics.FromPdfPage(pdfPage))
+                            gfx.DrawImage(xImage, 0, 0);
+                    }
                 }
                 pdfDocument.Save(request.outFilePath);
                 pdfDocument.Close();

@@ -49,8 +49,9 @@ namespace nativeapi
 
         public void GetAvailableScanners()
         {
-            // This manager is never disposed here.
-            List<TwIdentity> scanners = new DataSourceManager(windowHandle, appInfo).AvailableSources();
+            List<TwIdentity> scanners;
+            using (var manager = new DataSourceManager(windowHandle, appInfo))
+                scanners = manager.AvailableSources();
             List<Scanner> scannersResult = new List<Scanner>();
             foreach(var scanner in scanners)
             {
@@ -85,16 +86,16 @@ namespace nativeapi
                 dataSource = null;
                 TwIdentity? selectedSource = null;
 
-                // Every matching source is opened, so with duplicate names the earlier opened
-                // sources are left open.
+                // With duplicate names the last match is the one opened; only that one is opened.
                 foreach (var ds in avSources)
                 {
                     if (ds.ProductName == request.scanProfile.scanner.name)
                     {
                         selectedSource = ds;
-                        dataSource = dataSourceManager.OpenSource(ds);
                     }
                 }
+                if (selectedSource != null)
+                    dataSource = dataSourceManager.OpenSource(selectedSource.Value);
 
                 DebugScanners(avSources, selectedSource, dataSource, request);
 

@@ -112,9 +112,10 @@ namespace OfficeCommand
             try
             {
                 // A copy of the opened file is moved, so the original item can be closed with
-                // discard in the finally block.
+                // discard in the finally block. Move answers the item in its new folder, which is
+                // the one saved and displayed.
                 var copiedMsg = msg.Copy;
-                copiedMsg.Move(targetFolder);
+                copiedMsg = copiedMsg.Move(targetFolder);
 
                 // A failed save is ignored so the moved copy is still displayed.
                 TrySaveMail(copiedMsg);

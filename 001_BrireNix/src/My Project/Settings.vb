@@ -23,6 +23,14 @@ Namespace My
                 Return CStr(Me("SignInUserType"))
             End Get
         End Property
+
+        ''' <summary>The web pages (scheme, host and port; comma-separated) that may call the HTTP bridge.</summary>
+        <ApplicationScopedSetting(), DefaultSettingValue("https://app.scanportal.example")>
+        Public ReadOnly Property AllowedOrigins As String
+            Get
+                Return CStr(Me("AllowedOrigins"))
+            End Get
+        End Property
     End Class
 
     Friend Module MySettingsProperty

@@ -35,6 +35,8 @@ namespace OfficeCommand.Commands
 
         protected override bool CloseTargetDocument(string documentIdentifier)
         {
+            dynamic wordApp = null;
+            dynamic documents = null;
             try
             {
                 // A null or empty identifier falls back to closing the active document.
@@ -43,7 +45,7 @@ namespace OfficeCommand.Commands
                     return CloseActiveDocument();
                 }
 
-                dynamic wordApp = Marshal.GetActiveObject("Word.Application");
+                wordApp = Marshal.GetActiveObject("Word.Application");
                 if (wordApp == null)
                 {
                     LogFiles.Log.LogError("Word application is not running.");
@@ -52,15 +54,23 @@ namespace OfficeCommand.Commands
 
                 // Word collections are 1-based, and Count is read again on each pass through the
                 // dynamic binder.
-                for (var i = 1; i <= wordApp.Documents.Count; i++)
+                documents = wordApp.Documents;
+                for (var i = 1; i <= documents.Count; i++)
                 {
-                    var document = wordApp.Documents[i];
-                    if (IsSameDocument(document, documentIdentifier))
+                    var document = documents[i];
+                    try
                     {
-                        // The loop stops at the first match, so only one of several documents with
-                        // the same creation date is closed.
-                        document.Close(Word.WdSaveOptions.wdDoNotSaveChanges);
-                        return true;
+                        if (IsSameDocument(document, documentIdentifier))
+                        {
+                            // The loop stops at the first match, so only one of several documents with
+                            // the same creation date is closed.
+                            document.Close(Word.WdSaveOptions.wdDoNotSaveChanges);
+                            return true;
+                        }
+                    }
+                    finally
+                    {
+                        Marshal.ReleaseComObject(document);
                     }
                 }
 
@@ -70,6 +80,14 @@ namespace OfficeCommand.Commands
             catch (COMException e) when (e.HResult == -2147221021 || e.HResult == -2147417846)
             {
                 throw new OfficeApplicationBusyException(e.Message, e);
+            }
+            finally
+            {
+                // Released so that this process does not keep Word pinned in memory.
+                if (documents != null)
+                    Marshal.ReleaseComObject(documents);
+                if (wordApp != null)
+                    Marshal.ReleaseComObject(wordApp);
             }
         }
 
