@@ -171,7 +171,7 @@ namespace OfficeCommand
             return null;
         }
 
-        public List<string> GetAllOutlookAcounts()
+        public List<string> GetAllOutlookAccounts()
         {
             // Returns the SMTP address of every configured account, in session order.
             var outlookApp = (Application)Activator.CreateInstance(Marshal.GetTypeFromCLSID(new Guid("0006F03A-0000-0000-C000-000000000046")));

@@ -77,7 +77,7 @@ namespace OfficeCommand {
                     break;
                 case "allOutlookAccounts":
                     LogFiles.Log.LogTrace("Getting all Outlook accounts");
-                    var accounts = command.GetAllOutlookAcounts();
+                    var accounts = command.GetAllOutlookAccounts();
                     LogFiles.Log.LogTrace("Outlook accounts: " + JsonConvert.SerializeObject(accounts));
                     break;
                 default:

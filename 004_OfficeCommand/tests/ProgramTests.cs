@@ -59,7 +59,7 @@ namespace OfficeCommand.Tests
             var log = Run("outlook", "allOutlookAccounts");
             Assert.Contains("[Trace]: Getting all Outlook accounts", log);
             Assert.Contains("[Exception]: System.PlatformNotSupportedException", log);
-            Assert.Contains("OfficeCommand.GetAllOutlookAcounts", log);
+            Assert.Contains("OfficeCommand.GetAllOutlookAccounts", log);
         }
 
         [Fact]

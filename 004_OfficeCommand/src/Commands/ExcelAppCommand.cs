@@ -7,7 +7,7 @@ using static OfficeCommand.LogFiles;
 namespace OfficeCommand.Commands
 {
     /// <summary>
-    /// Implements <see cref="ApplicationCommand" /> functionality for Excel.
+    /// Implements <see cref="BaseOfficeAppCommand" /> functionality for Excel.
     /// </summary>
     internal class ExcelAppCommand : BaseOfficeAppCommand
     {
@@ -49,7 +49,7 @@ namespace OfficeCommand.Commands
                     workbook.Close(SaveChanges: false);
                 }
             }
-            catch (COMException ex) when (ex.HResult == -2147221021 || ex.HResult == -2147417846) // Operation unavailable OR Application is busy.
+            catch (COMException ex) when (ex.HResult == HResultCodes.MK_E_UNAVAILABLE || ex.HResult == HResultCodes.RPC_E_SERVERCALL_RETRYLATER) // Operation unavailable OR Application is busy.
             {
                 // Throw a more object specific exception.
                 throw new OfficeApplicationBusyException(ex.Message, ex);
@@ -140,7 +140,7 @@ namespace OfficeCommand.Commands
                 // Return false.
                 return false;
             }
-            catch (COMException ex) when (ex.HResult == -2147221021 || ex.HResult == -2147417846) // Operation unavailable OR Application is busy.
+            catch (COMException ex) when (ex.HResult == HResultCodes.MK_E_UNAVAILABLE || ex.HResult == HResultCodes.RPC_E_SERVERCALL_RETRYLATER) // Operation unavailable OR Application is busy.
             {
                 // Throw a more object specific exception.
                 throw new OfficeApplicationBusyException(ex.Message, ex);

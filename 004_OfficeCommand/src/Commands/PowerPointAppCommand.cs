@@ -14,7 +14,7 @@ namespace OfficeCommand.Commands
         protected override bool CloseActiveDocument()
         {
             dynamic pptApp = null;
-            object pres = null;
+            dynamic pres = null;
             try
             {
                 // Attaches to an already running PowerPoint through the running object table, so no
@@ -27,7 +27,7 @@ namespace OfficeCommand.Commands
 
                 pres = pptApp.ActivePresentation;
                 if (pres != null)
-                    ((dynamic)pres).Close();
+                    pres.Close();
 
 
                 // Reports success even when no presentation was open.

@@ -27,7 +27,7 @@ namespace OfficeCommand.Commands
                 wordApp.ActiveDocument.Close(Word.WdSaveOptions.wdDoNotSaveChanges);
                 return true;
             }
-            catch (COMException e) when (e.HResult == -2147221021 || e.HResult == -2147417846)
+            catch (COMException e) when (e.HResult == HResultCodes.MK_E_UNAVAILABLE || e.HResult == HResultCodes.RPC_E_SERVERCALL_RETRYLATER)
             {
                 throw new OfficeApplicationBusyException(e.Message, e);
             }
@@ -77,7 +77,7 @@ namespace OfficeCommand.Commands
                 LogFiles.Log.LogWarning($"Could not find a document with the identifier \"{documentIdentifier}\".");
                 return false;
             }
-            catch (COMException e) when (e.HResult == -2147221021 || e.HResult == -2147417846)
+            catch (COMException e) when (e.HResult == HResultCodes.MK_E_UNAVAILABLE || e.HResult == HResultCodes.RPC_E_SERVERCALL_RETRYLATER)
             {
                 throw new OfficeApplicationBusyException(e.Message, e);
             }

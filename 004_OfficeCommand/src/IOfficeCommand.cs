@@ -14,9 +14,9 @@ namespace OfficeCommand
         void CloseDocument(OfficeApplicationEnum application, string documentIdentifier);
         void RetryCloseDocument(OfficeApplicationEnum application, string documentIdentifier, int retries);
         void OpenOutlookMsgAsDraft(string msgFile, string mailboxEmail);
-        void OpenOutlookMsgInFolder(string mailboxm, string msgFile, OlDefaultFolders folderType, string folderName);
+        void OpenOutlookMsgInFolder(string mailboxAddress, string msgFile, OlDefaultFolders folderType, string folderName);
         void OpenOutlook();
-        List<string> GetAllOutlookAcounts();
+        List<string> GetAllOutlookAccounts();
     }
 
     public enum OfficeApplicationEnum
