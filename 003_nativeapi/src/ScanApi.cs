@@ -30,7 +30,7 @@ namespace nativeapi
 
         private static readonly ILog log = LogManager.GetLogger("native.ScanApi");
 
-        private readonly Form windowHandle;
+        private readonly Form form;
 
         private ResolveDelegate resolve;
         private RejectDelegate reject;
@@ -41,7 +41,7 @@ namespace nativeapi
 
         public ScanApi(Form form, ResolveDelegate resolve, RejectDelegate reject)
         {
-            this.windowHandle = form;
+            this.form = form;
             this.resolve = resolve;
             this.reject = reject;
 
@@ -50,7 +50,7 @@ namespace nativeapi
         public void GetAvailableScanners()
         {
             List<TwIdentity> scanners;
-            using (var manager = new DataSourceManager(windowHandle, appInfo))
+            using (var manager = new DataSourceManager(form, appInfo))
                 scanners = manager.AvailableSources();
             List<Scanner> scannersResult = new List<Scanner>();
             foreach(var scanner in scanners)
@@ -80,7 +80,7 @@ namespace nativeapi
             try
             {
                 scanDir = request.imageOutputPath;
-                dataSourceManager = new DataSourceManager(windowHandle.Handle, appInfo);
+                dataSourceManager = new DataSourceManager(form.Handle, appInfo);
 
                 var avSources = dataSourceManager.AvailableSources();
                 dataSource = null;
@@ -163,13 +163,12 @@ namespace nativeapi
             log.Info("--- Scanner Info Start ---------------------------------------------------------------------");
             foreach (TwIdentity item in availableSources)
             {
-                TwIdentity sa = item;
-                log.Info("Scanner found: " + sa.ProductName + " Manufacturer:" +
-                    sa.Manufacturer + " ProductFamily:" + sa.ProductFamily +
-                    " Protocol:" + sa.ProtocolMajor.ToString() + "." +
-                    sa.ProtocolMinor.ToString() + " SuppertedGroups:" +
-                    sa.SupportedGroups.ToString() + " Version:" +
-                    sa.Version.Info);
+                log.Info("Scanner found: " + item.ProductName + " Manufacturer:" +
+                    item.Manufacturer + " ProductFamily:" + item.ProductFamily +
+                    " Protocol:" + item.ProtocolMajor.ToString() + "." +
+                    item.ProtocolMinor.ToString() + " SuppertedGroups:" +
+                    item.SupportedGroups.ToString() + " Version:" +
+                    item.Version.Info);
             }
             if (selectedSource.HasValue && dataSource != null)
             {

@@ -1,7 +1,7 @@
 namespace nativeapi.model
 {
     /// <summary>
-    /// Not read by the code shown.
+    /// Not read by this program.
     /// </summary>
     public class WindowHandle
     {

@@ -5,14 +5,14 @@ namespace nativeapi.util
         /// <summary>
         /// Whitespace-only counts as empty.
         /// </summary>
-        public static bool isEmtpty(string text)
+        public static bool isEmpty(string text)
         {
             return text == null || text.Trim().Length == 0;
         }
 
         public static bool hasText(string text)
         {
-            return !isEmtpty(text);
+            return !isEmpty(text);
         }
 
     }
