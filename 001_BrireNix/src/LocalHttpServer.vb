@@ -103,7 +103,6 @@ Public Class LocalHttpServer
             If request.HttpMethod = "POST" AndAlso
            request.Url.AbsolutePath.Equals("/scan", StringComparison.OrdinalIgnoreCase) Then
                 HandleScanRequest(request, response)
-                ' === NEW: /scan-return ===
             ElseIf request.HttpMethod = "POST" AndAlso
                request.Url.AbsolutePath.Equals("/scan-return", StringComparison.OrdinalIgnoreCase) Then
                 HandleScanAndReturnRequest(request, response)
@@ -208,7 +207,7 @@ Public Class LocalHttpServer
 
                 RaiseEvent Log($"[scan-return] Photo scan request received. sn={scanRequest.sn}, studentId={scanRequest.studentId}")
 
-                ' בקש מה-UI לבצע סריקת תמונה (איך שמוגדר אצלך)
+                ' בקש מה-UI להציג את החלון
                 If _mainForm IsNot Nothing Then
                     _mainForm.BeginInvoke(Sub() _mainForm.ShowForScanRequest())
                 End If
@@ -216,7 +215,7 @@ Public Class LocalHttpServer
                 ' קבל את שם הסורק הפעיל
                 Dim scannerName = _mainForm.GetSelectedScannerName()
 
-                ' קרא לפונקציית ScanPhoto מהסקץ'ר-סרביס עם הגדרות סריקה!
+                ' קרא ל-ScanPhoto של שירות ה-WIA עם הגדרות הסריקה
                 Dim wiaService As New WiaScannerService()
                 Dim result = wiaService.ScanPhoto(scannerName, scanRequest.settings)
 
@@ -224,7 +223,7 @@ Public Class LocalHttpServer
                     Throw New Exception("Photo scan returned no data.")
                 End If
 
-                ' ממיר לבסיס64 מסמך את כל התמונות (או בהמשך גם פי-די-אפ לרצונך)
+                ' ממיר את התמונה ואת ה-PDF ל-Base64
                 dto.imageBase64 = Convert.ToBase64String(result.ImageBytes)
                 If result.PdfBytes IsNot Nothing AndAlso result.PdfBytes.Length > 0 Then
                     dto.pdfBase64 = Convert.ToBase64String(result.PdfBytes)

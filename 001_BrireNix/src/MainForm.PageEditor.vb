@@ -1,8 +1,8 @@
 Imports System.IO
 Imports DevExpress.XtraEditors
 
-' The controls and members that MainForm.2.vb and MainForm.3.vb use: the page editor over a scanned
-' document, the priority toggle, the signed-in user's line and the session's logging.
+' The controls and members that the page buttons and the priority mode use: the page editor over a
+' scanned document, the priority toggle, the signed-in user's line and the session's logging.
 Partial Public Class MainForm
 
     ' The signed-in user; the sign-in stand-in signs in the user that the settings name.
@@ -25,7 +25,7 @@ Partial Public Class MainForm
     Private _settingsPanel As Panel
     Private _popupOverlay As Panel
 
-    ' Named by the pieces but not part of this form; their uses check for Nothing.
+    ' Named by the handlers but not part of this form; their uses check for Nothing.
     Private _logoPictureBox As Object
     Private _scannerListBox As ListBox
     Private _singleSidePopup, _doubleSidePopup, _singleSheet, _multiMulti, _idBookletBtn, _photoCenterBtn,

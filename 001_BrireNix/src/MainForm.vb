@@ -100,8 +100,8 @@ Partial Public Class MainForm
             lblStatus.Text = "Status: VelveRia Scanner Agent started. HTTP bridge listening on http://127.0.0.1:7888/"
         End If
 
-        ' The load-time lines of the other parts: logo, logging and the signed-in user.
-        MainForm_LoadPieces(sender, e)
+        ' The logo, the scanner list, logging and the signed-in user.
+        LoadLogoAndSession(sender, e)
     End Sub
 
     ''' <summary>

@@ -109,8 +109,7 @@ Partial Public Class WiaScannerService
             ' result does not depend on the temp file.
             result.ImageBytes = File.ReadAllBytes(tempJpgPath)
 
-            Dim pdfBytes As Byte() = PdfHelper.CreatePdfFromImages(New List(Of String) From {tempJpgPath})
-            result.PdfBytes = pdfBytes
+            result.PdfBytes = PdfHelper.CreatePdfFromImages(New List(Of String) From {tempJpgPath})
             Return result
         Finally
             Try

@@ -1,7 +1,7 @@
 Imports System.Windows.Forms
 
 ' ═══════════════════════════════════════════════════════════════
-' Menu Click Handlers - Add to MainForm.vb
+' Page editor click handlers
 ' ═══════════════════════════════════════════════════════════════
 
 Partial Public Class MainForm
@@ -11,7 +11,7 @@ Partial Public Class MainForm
     ' ─────────────────────────────────────────────────────────────
     Private Sub _btnDuplicatePage_Click(sender As Object, e As EventArgs)
 
-        ' ✅ SAFETY: Check if there are pages
+        ' Check if there are pages
         If _pagePaths Is Nothing OrElse _pagePaths.Count = 0 Then
             MessageBox.Show("No pages in document." & vbCrLf &
                        "Current pages = 0",
@@ -32,12 +32,12 @@ Partial Public Class MainForm
         ' Duplicate the page
         ImageRotationHelper.DuplicatePage(_pagePaths(_currentPageIndex), _pagePaths, _currentPageIndex)
 
-        ' ✅ SAFE: Check if _thumbPanel exists
+        ' Check if _thumbPanel exists
         If _thumbPanel IsNot Nothing AndAlso Not _thumbPanel.IsDisposed Then
             RefreshThumbnails(_thumbPanel)
         End If
 
-        ' ✅ OPTIONAL: Select next page
+        ' Select next page
         If _currentPageIndex + 1 < _pagePaths.Count Then
             _currentPageIndex += 1
             SelectPage(_currentPageIndex)
@@ -54,7 +54,7 @@ Partial Public Class MainForm
     ' 🗑️ DELETE PAGE
     ' ─────────────────────────────────────────────────────────────
     Private Sub _btnDeletePage_Click(sender As Object, e As EventArgs)
-        ' ✅ SAFETY: Check current state
+        ' Check current state
         If _pagePaths Is Nothing OrElse _pagePaths.Count = 0 Then
             MessageBox.Show("No pages to delete." & vbCrLf &
                        "Current pages = 0",
@@ -84,7 +84,7 @@ Partial Public Class MainForm
         ' Delete the page
         ImageRotationHelper.DeletePage(_pagePaths(_currentPageIndex), _pagePaths)
 
-        ' ✅ SAFE: Check if _thumbPanel exists
+        ' Check if _thumbPanel exists
         If _thumbPanel IsNot Nothing AndAlso Not _thumbPanel.IsDisposed Then
             RefreshThumbnails(_thumbPanel)
         End If
@@ -105,7 +105,7 @@ Partial Public Class MainForm
     ' 🔄 ROTATE CLOCKWISE
     ' ─────────────────────────────────────────────────────────────
     Private Sub _btnRotateClockwise_Click(sender As Object, e As EventArgs)
-        ' ✅ SAFETY: Check if there are pages
+        ' Check if there are pages
         If _pagePaths Is Nothing OrElse _pagePaths.Count = 0 Then
             MessageBox.Show("No pages to rotate." & vbCrLf &
                        "Current pages = 0",
@@ -125,7 +125,7 @@ Partial Public Class MainForm
 
         ImageRotationHelper.RotateClockwise(_pagePaths(_currentPageIndex))
 
-        ' ✅ SAFE: Check if _thumbPanel exists
+        ' Check if _thumbPanel exists
         If _thumbPanel IsNot Nothing AndAlso Not _thumbPanel.IsDisposed Then
             RefreshThumbnails(_thumbPanel)
         End If

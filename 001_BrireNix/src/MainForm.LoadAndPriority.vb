@@ -12,7 +12,7 @@ Partial Public Class MainForm
     Private _queueTimer As System.Threading.Timer
     Private _currentScanner As String
 
-    '  לכתוב ללוג הבוקס (Sub, לא Function)
+    ' לכתוב ללוג הבוקס
     Private Sub LogInfo(message As String)
         If memoLog Is Nothing OrElse memoLog.IsDisposed Then Return
 
@@ -53,9 +53,9 @@ Partial Public Class MainForm
     ' ===========================
     ' Form load / teardown
     ' ===========================
-    Private Sub MainForm_LoadPieces(sender As Object, e As EventArgs)
+    Private Sub LoadLogoAndSession(sender As Object, e As EventArgs)
 
-        ' טעינת לוגו בדיוק כמו ב-User Login Info
+        ' טעינת לוגו
         Try
             Dim logoPath As String =
             IO.Path.Combine(Application.StartupPath, "Assets", "Logo.png")
@@ -63,7 +63,6 @@ Partial Public Class MainForm
             If IO.File.Exists(logoPath) Then
                 Dim img As Image = Image.FromFile(logoPath)
                 If _logoPictureBox IsNot Nothing Then
-                    ' זה בדיוק אותו דפוס שהשתמשת בו למסך הלוגין
                     _logoPictureBox.StaticImage = img
                 End If
             End If
@@ -104,8 +103,7 @@ Partial Public Class MainForm
             Dim devices = _scannerService.GetScannerDevices()
 
             For Each dev As ScannerDeviceInfo In devices
-                Dim display As String = dev.Name
-                _scannerListBox.Items.Add(display)
+                _scannerListBox.Items.Add(dev.Name)
             Next
 
             If _scannerListBox.Items.Count > 0 Then
