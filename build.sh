@@ -14,7 +14,7 @@ dotnet build Scanning.slnx -c Release
 [ "${1:-}" = test ] || exit 0
 export MONO_IOMAP=all
 runner="$HOME/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
-suites=(004_OfficeCommand/tests/bin/Release/net48/OfficeCommand.Tests.dll 003_nativeapi/tests/bin/Release/net48/nativeapi.Tests.dll 001_BrireNix/tests/bin/Release/net48/BrireNix.Tests.dll)
+suites=(OfficeCommand/tests/bin/Release/net48/OfficeCommand.Tests.dll nativeapi/tests/bin/Release/net48/nativeapi.Tests.dll BrireNix/tests/bin/Release/net48/BrireNix.Tests.dll)
 status=0
 for suite in "${suites[@]}"; do
   xvfb-run -a mono "$runner" "$suite" -parallel none -noshadow || status=1
